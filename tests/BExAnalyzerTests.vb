@@ -2,9 +2,9 @@ Public Class BExAnalyzerTests
 
     Private Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
 
-    ' Runs the built program as a user does and returns what the Excel stand-in was asked.
-    Private Shared Function Start(ByVal exe As String, ByVal arguments As String) As String
-        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & arguments)
+    ' Runs the exe in programFolder as a user does and returns what the Excel stand-in was asked.
+    Private Shared Function Start(ByVal programFolder As String, ByVal arguments As String) As String
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(programFolder, "BExAnalyzer.exe") & """ " & arguments)
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         Using program As Process = Process.Start(info)
@@ -21,7 +21,7 @@ Public Class BExAnalyzerTests
         Directory.CreateDirectory(sessionFolder)
         Dim session As String = Path.Combine(sessionFolder, "logon.txt")
         File.WriteAllLines(session, {"[Session]", "Data=" & data, "history.txt", "result"})
-        Return Start(Path.Combine(Folder, "BExAnalyzer.exe"), session)
+        Return Start(Folder, session)
     End Function
 
     <Fact>
@@ -40,7 +40,7 @@ Public Class BExAnalyzerTests
     <Fact>
     Public Sub WithoutSessionLoadsTheAddInAndShowsExcel()
         Assert.Equal(String.Join(Environment.NewLine, {"Open " & Path.Combine(Folder, "BExAnalyzer.xla"),
-            "RunAutoMacros 1 BExAnalyzer.xla", "Visible True", ""}), Start(Path.Combine(Folder, "BExAnalyzer.exe"), ""))
+            "RunAutoMacros 1 BExAnalyzer.xla", "Visible True", ""}), Start(Folder, ""))
     End Sub
 
     <Fact>
@@ -72,7 +72,7 @@ Public Class BExAnalyzerTests
         For Each name As String In {"BExAnalyzer.exe", "BExStubs.dll"}
             File.Copy(Path.Combine(Folder, name), Path.Combine(bare, name))
         Next
-        Assert.Equal("Quit" & Environment.NewLine, Start(Path.Combine(bare, "BExAnalyzer.exe"), ""))
+        Assert.Equal("Quit" & Environment.NewLine, Start(bare, ""))
     End Sub
 
 End Class
