@@ -74,45 +74,46 @@ Module BExAnalyzer
 
             'Open History file
             If (File.Exists(strParameters.ToString)) Then
-                Dim myFile As StreamReader = File.OpenText(strParameters.ToString)
-                ' The first line is skipped. Line two holds the Data fields, line three the
-                ' history file and line four the result data.
-                myFile.ReadLine()
-                Dim data As String
-                Dim paras() As String
-                data = myFile.ReadLine()
-                data = data.Replace("Data=", "")
-                ' Fields are in a fixed order: client, user, language, server, system number,
-                ' workbook, query, password. Fields missing from the end keep their empty
-                ' defaults. For example, "Data=800,USR,EN,host,00" fills five fields and leaves
-                ' workbook, query and password empty.
-                paras = data.Split(New [Char]() {","c})
-                If (paras.Length >= 1) Then
-                    ClientNumber = paras(0)
-                End If
-                If (paras.Length >= 2) Then
-                    UserName = paras(1)
-                End If
-                If (paras.Length >= 3) Then
-                    language = paras(2)
-                End If
-                If (paras.Length >= 4) Then
-                    servername = paras(3)
-                End If
-                If (paras.Length >= 5) Then
-                    SystemNumber = paras(4)
-                End If
-                If (paras.Length >= 6) Then
-                    xWorkbook = paras(5)
-                End If
-                If (paras.Length >= 7) Then
-                    xQuery = paras(6)
-                End If
-                If (paras.Length >= 8) Then
-                    Password = paras(7)
-                End If
-                historyfile = myFile.ReadLine()
-                dataRes = myFile.ReadLine()
+                Using myFile As StreamReader = File.OpenText(strParameters.ToString)
+                    ' The first line is skipped. Line two holds the Data fields, line three the
+                    ' history file and line four the result data.
+                    myFile.ReadLine()
+                    Dim data As String
+                    Dim paras() As String
+                    data = myFile.ReadLine()
+                    data = data.Replace("Data=", "")
+                    ' Fields are in a fixed order: client, user, language, server, system number,
+                    ' workbook, query, password. Fields missing from the end keep their empty
+                    ' defaults. For example, "Data=800,USR,EN,host,00" fills five fields and leaves
+                    ' workbook, query and password empty.
+                    paras = data.Split(New [Char]() {","c})
+                    If (paras.Length >= 1) Then
+                        ClientNumber = paras(0)
+                    End If
+                    If (paras.Length >= 2) Then
+                        UserName = paras(1)
+                    End If
+                    If (paras.Length >= 3) Then
+                        language = paras(2)
+                    End If
+                    If (paras.Length >= 4) Then
+                        servername = paras(3)
+                    End If
+                    If (paras.Length >= 5) Then
+                        SystemNumber = paras(4)
+                    End If
+                    If (paras.Length >= 6) Then
+                        xWorkbook = paras(5)
+                    End If
+                    If (paras.Length >= 7) Then
+                        xQuery = paras(6)
+                    End If
+                    If (paras.Length >= 8) Then
+                        Password = paras(7)
+                    End If
+                    historyfile = myFile.ReadLine()
+                    dataRes = myFile.ReadLine()
+                End Using
                 oExcel.visible = True
                 Try
                     ' Long.Parse throws FormatException when the system number is empty or not
@@ -137,6 +138,7 @@ Module BExAnalyzer
             End If
 
         Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
             If Not oExcel Is Nothing Then
                 oExcel.quit()
             End If
