@@ -27,7 +27,7 @@ Module BExAnalyzer
 
         Dim oExcel
         Dim servername, UserName, Password, SystemNumber, ClientNumber As String
-        Dim language, historyfile, xQuery, xWorkbook As [String]
+        Dim language, historyfile, xQuery, xWorkbook As String
         Dim db, path, dataRes As String
 
         Try
@@ -86,7 +86,7 @@ Module BExAnalyzer
                     ' workbook, query, password. Fields missing from the end keep their empty
                     ' defaults. For example, "Data=800,USR,EN,host,00" fills five fields and leaves
                     ' workbook, query and password empty.
-                    paras = data.Split(New [Char]() {","c})
+                    paras = data.Split(New Char() {","c})
                     If (paras.Length >= 1) Then
                         ClientNumber = paras(0)
                     End If
@@ -119,7 +119,7 @@ Module BExAnalyzer
                     ' Long.Parse throws FormatException when the system number is empty or not
                     ' numeric, for example when the Data line has fewer than five fields. The
                     ' catch below then skips logon, and Excel stays open and visible.
-                    Dim ok As [Boolean] = oExcel.run("LogOn", UserName, ClientNumber, servername, Long.Parse(SystemNumber), Password, language, historyfile, dataRes)
+                    Dim ok As Boolean = oExcel.run("LogOn", UserName, ClientNumber, servername, Long.Parse(SystemNumber), Password, language, historyfile, dataRes)
 
                     If ok Then
                         ' A query takes precedence over a workbook when both are given.
