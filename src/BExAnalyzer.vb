@@ -23,7 +23,7 @@ Module BExAnalyzer
         End Get
     End Property
 
-    Public Sub Main(ByVal ParamArray iArray() As String)
+    Public Sub Main(ByVal ParamArray args() As String)
 
         Dim oExcel
         Dim servername, UserName, Password, SystemNumber, ClientNumber As String
@@ -34,10 +34,10 @@ Module BExAnalyzer
 
             Dim strParameters As New StringBuilder
             Dim first As Boolean = True
-            If iArray.Length > 0 Then
+            If args.Length > 0 Then
                 ' Arguments are rejoined with single spaces, so a session file path containing
                 ' spaces that arrives as several arguments becomes one path again.
-                For Each parameter As String In iArray
+                For Each parameter As String In args
                     If first = False Then
                         strParameters.Append(" ")
                     End If
